@@ -1,6 +1,19 @@
 Imports System.Diagnostics.Process
 Module Module1
 
+    Public Function Main() As Integer
+        SearchForPreviousVersion()
+        stopServiceIfRunning()
+        SearchAndRemovePreviousVersion()
+        InstallWMF()
+        InstallWMP()
+        InstallWME()
+        InstallAC3()
+        Dim exitCode As Integer = InstallRenbenia()
+        startServiceIfRunning()
+        Return exitCode
+    End Function
+
     Public Sub startServiceIfRunning()
         CheckStartService()
     End Sub

@@ -144,6 +144,8 @@ Module Module1
             If name = "RENBENIA Football DVD" Then
                 System.Windows.Forms.MessageBox.Show("A previous version of Renbenia Football DVD is currently installed. The previous version will now be uninstalled. NOTE: NONE of your information previously entered in Renbenia Football will be removed.", "Uninstalling Previous Version - NO information will be lost", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Dim value As String = appkey.Name
+                appkey.Close()
+                regkey.Close()
                 ' For MSI installs the Uninstall subkey name is the product code. Taking the text
                 ' after the last backslash of the full key path turns "...\Uninstall\{code}" into
                 ' "{code}".
@@ -161,7 +163,9 @@ Module Module1
                 ' The result is msiexec's exit code.
                 Return uninstall.ExitCode
             End If
+            appkey.Close()
         Next
+        regkey.Close()
         ' Zero means no matching install was found.
         Return 0
     End Function

@@ -79,7 +79,6 @@ Module Module1
         ' This uses the display name given in sc create. ServiceController accepts either the
         ' service name or the display name.
         Dim ctrl As New System.ServiceProcess.ServiceController("AST Service")
-        Dim isServiceRunning As Boolean = False
         ' Any error, including a missing service, is swallowed. Stop is requested but not waited
         ' on.
         Try

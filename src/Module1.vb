@@ -139,7 +139,7 @@ Module Module1
             Dim name As String
             appkey = regkey.OpenSubKey(apps(index), False)
             ' Entries without a DisplayName read as "" and never match.
-            name = (appkey.GetValue("DisplayName", ""))
+            name = appkey.GetValue("DisplayName", "")
             If name = "RENBENIA Football DVD" Then
                 System.Windows.Forms.MessageBox.Show("A previous version of Renbenia Football DVD is currently installed. The previous version will now be uninstalled. NOTE: NONE of your information previously entered in Renbenia Football will be removed.", "Uninstalling Previous Version - NO information will be lost", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Dim value As String = appkey.Name
